@@ -4,6 +4,11 @@ Imports System.IO.Compression
 Module ModChung
     Public clsFileServer As New clsServerFileTranfer
     Public Build As String = ""
+    Sub Main()
+        KhoiTaoDuLieu()
+        CapNhatCauTruc()
+        CheckBanMoi()
+    End Sub
     Private Function ChuanVerSoSanh(s As String) As String
         Dim arr As String() = s.Split("."c)
         Return String.Format("{0:000000}.{1:000000}.{2:000000}.{3:000000}", CInt(arr(0)), CInt(arr(1)), CInt(arr(2)), CInt(arr(3)))

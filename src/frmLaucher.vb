@@ -1,0 +1,2 @@
+Public Class frmLaucher
+End Class
