@@ -17,7 +17,7 @@ Public Class clsIniFile
         End If
         File.WriteAllLines(fileName, lines)
     End Sub
-    ' The line of key in section; else -(the line after the section's end + 1), or -1 when the section is missing.
+    ' The line of key; else -(the section's end + 1), or -1 without the section.
     Private Function TimKhoa(lines As List(Of String), key As String, section As String) As Integer
         Dim i = lines.FindIndex(Function(l) l.Trim.Equals("[" & section & "]", StringComparison.OrdinalIgnoreCase))
         If i < 0 Then Return -1
