@@ -195,15 +195,17 @@ Module ModChung
         Dim gs As New GZipStream(fd, CompressionMode.Compress)
 
         Dim byt(2047) As Byte
-        Dim read As Integer = fs.Read(byt, 0, byt.Length)
-        While read <> 0
-            gs.Write(byt, 0, read)
-            read = fs.Read(byt, 0, byt.Length)
-        End While
-
-        fs.Close()
-        gs.Close()
-        fd.Close()
+        Try
+            Dim read As Integer = fs.Read(byt, 0, byt.Length)
+            While read <> 0
+                gs.Write(byt, 0, read)
+                read = fs.Read(byt, 0, byt.Length)
+            End While
+        Finally
+            fs.Close()
+            gs.Close()
+            fd.Close()
+        End Try
     End Sub
     Sub UnZip1File(_sPathFile As String, _sDesFile As String)
         If Not (_sPathFile.Contains("\") OrElse _sPathFile.Contains("/")) Then
@@ -214,15 +216,17 @@ Module ModChung
         Dim fd As FileStream = File.Create(_sDesFile)
         Dim gs As New GZipStream(fs, CompressionMode.Decompress)
 
-        Dim read As Integer = gs.ReadByte
-        While read <> -1
-            fd.WriteByte(CByte(read))
-            read = gs.ReadByte
-        End While
-
-        gs.Close()
-        fs.Close()
-        fd.Close()
+        Try
+            Dim read As Integer = gs.ReadByte
+            While read <> -1
+                fd.WriteByte(CByte(read))
+                read = gs.ReadByte
+            End While
+        Finally
+            gs.Close()
+            fs.Close()
+            fd.Close()
+        End Try
     End Sub
 
 
@@ -308,12 +312,13 @@ Module ModChung
     Dim key As Byte() = {}
     Private ReadOnly IV As Byte() = {&H12, &H34, &H56, &H78, &H90, &HAB, &HCD, &HEF}
     Public Sub KhoiTaoDuLieu()
+        Dim loiKetNoi As Boolean = False
 CONNECTLAI:
 
         If IniFile Is Nothing Then IniFile = New clsIniFile
         Dim _ks As String = IO.Path.Combine(My.Application.Info.DirectoryPath, "connect.sys")
         Dim key As String = ""
-        If IO.File.Exists(_ks) Then
+        If IO.File.Exists(_ks) AndAlso Not loiKetNoi Then
             Dim chuoiConnect As String = ""
 
             chuoiConnect = GiaiMa(IniFile.ReadString("A1", "", "DB1", _ks))
@@ -334,7 +339,7 @@ CONNECTLAI:
                 Environment.Exit(0)
             End If
         End If
-        If Not duLieuLamViec_.CheckConnect Then GoTo CONNECTLAI
+        If Not duLieuLamViec_.CheckConnect Then loiKetNoi = True : GoTo CONNECTLAI
         clsFileServer.ConnectString = duLieuLamViec_.GetSqlConn
         clsFileServer.IdMay = My.Computer.Name
     End Sub

@@ -9,7 +9,7 @@ Public Class DatabaseTests
     End Sub
 
     Sub New()
-        GhiConnect(CallaRel.My.MyProject.Application.Info.DirectoryPath, Port)
+        GhiConnect(Bin, Port)
         KhoiTaoDuLieu()
         CapNhatCauTruc()
     End Sub
@@ -19,6 +19,12 @@ Public Class DatabaseTests
         Assert.Equal("his", duLieuLamViec_.DataSource)
         Assert.Equal(duLieuLamViec_.GetSqlConn, clsFileServer.ConnectString)
         Assert.Equal(Environment.MachineName, clsFileServer.IdMay)
+    End Sub
+
+    <Fact> Sub WrongConnectSysAsksAgain()
+        GhiConnect(Bin, 1)
+        Call New Threading.Thread(AddressOf KhoiTaoDuLieu) With {.IsBackground = True}.Start()
+        Assert.True(Threading.SpinWait.SpinUntil(Function() Windows.Forms.Application.OpenForms.Count > 0, 30000))
     End Sub
 
     <Fact> Sub CapNhatCauTrucAgainKeepsTable()

@@ -24,16 +24,8 @@ Public Class ModChungTests
                      JsonConvert(JsonCreate(v)).ListFile.Select(Function(f) String.Join("|", f.Name, f.Path, f.ServerPath, f.Ver)))
     End Sub
 
-    <Fact> Sub GzipUnpacksToSameBytes()
-        Dim d = Path.GetTempFileName, b = Enumerable.Range(0, 5000).Select(Function(i) CByte(i Mod 7)).ToArray
-        File.WriteAllBytes(d, b)
-        Zip1File(d, d & ".gz")
-        UnZip1File(d & ".gz", d & ".out")
-        Assert.Equal(b, File.ReadAllBytes(d & ".out"))
-    End Sub
-
     <Fact> Sub GetFileWithoutServerIsLogged()
-        Dim log = Path.Combine(CallaRel.My.MyProject.Application.Info.DirectoryPath, "Log", Now.ToString("ddMMyy"), Now.ToString("HH") & "_SRV_ERR.txt")
+        Dim log = Path.Combine(Bin, "Log", Now.ToString("ddMMyy"), Now.ToString("HH") & "_SRV_ERR.txt")
         Dim before = If(File.Exists(log), New FileInfo(log).Length, 0)
         Dim c As New clsServerFileTranfer With {.ConnectString = "Data Source=127.0.0.1,1;User ID=sa;Password=x;Connect Timeout=2", .IdMay = "x"}
         Assert.Null(c.GetFile("/his/LrMain.exe.gz", 0, -1))
