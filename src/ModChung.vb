@@ -62,7 +62,7 @@ Module ModChung
             Next
             Dim isNewVer As Boolean = False
             For Each fL In verLocal.ListFile
-                Dim fS = verServer.ListFile.Where(Function(p) p.Name = fL.Name).Select(Function(p) p).FirstOrDefault
+                Dim fS = verServer.ListFile.Where(Function(p) p.Name = fL.Name).FirstOrDefault
                 Dim _VerL = ChuanVerSoSanh(fL.Ver)
                 Dim _VerS = If(fS Is Nothing, ChuanVerSoSanh("0.0.0.0"), ChuanVerSoSanh(fS.Ver))
                 If fS Is Nothing OrElse _VerS <> _VerL Then
@@ -122,7 +122,7 @@ Module ModChung
                     Continue For
                 End If
 
-                Dim fL = verLocal.ListFile.Where(Function(p) p.Name = fS.Name).Select(Function(p) p).FirstOrDefault
+                Dim fL = verLocal.ListFile.Where(Function(p) p.Name = fS.Name).FirstOrDefault
                 Dim _VerL = ChuanVerSoSanh(fS.Ver)
                 Dim _VerS = If(fL Is Nothing, ChuanVerSoSanh("0.0.0.0"), ChuanVerSoSanh(fL.Ver))
                 If fL Is Nothing OrElse _VerS <> _VerL Then
@@ -156,7 +156,7 @@ Module ModChung
                 End If
 
 
-                Dim fL = verLocal.ListFile.Where(Function(p) p.Name = fS.Name).Select(Function(p) p).FirstOrDefault
+                Dim fL = verLocal.ListFile.Where(Function(p) p.Name = fS.Name).FirstOrDefault
                 If Not (fS.Name.ToLower <> "lrstructures.dll" AndAlso fS.Name.ToLower <> "lrmessages.dll" AndAlso fS.Name.ToLower <> "LrThietLap.dll".ToLower) OrElse fS.Name.ToLower = "LrBilingual.dll".ToLower Then
                     ShowStatus("Download file " & fS.Name & " từ máy chủ ...")
                     If Not IO.Directory.Exists(folderSave) Then IO.Directory.CreateDirectory(folderSave)
@@ -276,7 +276,6 @@ Module ModChung
     Public Function JsonConvert(s As String) As clsVerInfor
         Dim Re As New clsVerInfor
         Dim sIP As String() = CutRegex(s, "(?<ketqua>\[.+?\])")
-        Dim sORi As String = s
         For Each itemS As String In sIP(0).Split(New String() {"},{"}, StringSplitOptions.None)
             Dim sItem As String = itemS.Replace("[{", "").Replace("}]", "")
             Dim arrTg As String() = sItem.Split(New String() {""",""", """:"""}, StringSplitOptions.None)
@@ -301,7 +300,7 @@ Module ModChung
         For Each m As System.Text.RegularExpressions.Match In _
                        System.Text.RegularExpressions.Regex.Matches(InputString, _
                                                                     patem.Trim(), System.Text.RegularExpressions.RegexOptions.IgnoreCase)
-            If m.Success Then Re.Add(m.Value.ToString)
+            If m.Success Then Re.Add(m.Value)
         Next
         Return Re.ToArray
     End Function
@@ -317,7 +316,6 @@ CONNECTLAI:
 
         If IniFile Is Nothing Then IniFile = New clsIniFile
         Dim _ks As String = IO.Path.Combine(My.Application.Info.DirectoryPath, "connect.sys")
-        Dim key As String = ""
         If IO.File.Exists(_ks) AndAlso Not loiKetNoi Then
             Dim chuoiConnect As String = ""
 
@@ -347,7 +345,7 @@ CONNECTLAI:
         Dim Str_ As String
         Try
             If mStr.Length = 0 Then mStr = MaHoa("", mKey)
-            Dim inputInBytes As Byte() = New Byte(mStr.Length) {}
+            Dim inputInBytes As Byte()
             key = System.Text.Encoding.UTF8.GetBytes(String.Format("{0}PADDING", mKey).Substring(0, 8))
             Dim dsc As New System.Security.Cryptography.DESCryptoServiceProvider
             inputInBytes = Convert.FromBase64String(mStr)
@@ -355,8 +353,7 @@ CONNECTLAI:
             Dim cs As New System.Security.Cryptography.CryptoStream(ms, dsc.CreateDecryptor(key, IV), System.Security.Cryptography.CryptoStreamMode.Write)
             cs.Write(inputInBytes, 0, inputInBytes.Length)
             cs.FlushFinalBlock()
-            Dim encoding__1 = System.Text.Encoding.UTF8
-            Str_ = encoding__1.GetString(ms.ToArray)
+            Str_ = System.Text.Encoding.UTF8.GetString(ms.ToArray)
         Catch ex As Exception
             Str_ = ex.Message
         End Try
