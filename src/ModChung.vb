@@ -21,7 +21,7 @@ Module ModChung
         Return Path.GetFileName(name) = name
     End Function
     Sub CapNhatCauTruc()
-        Dim x = <SQL>
+        Dim sql = <SQL>
                 If Object_ID('tbl_his_ver') Is Null
                 Begin
                     Create Table tbl_his_ver
@@ -31,7 +31,7 @@ Module ModChung
                     )
                 End
                               </SQL>
-        duLieuLamViec_.ThucThiSQL(x.Value, "")
+        duLieuLamViec_.ThucThiSQL(sql.Value, "")
     End Sub
     Sub CheckBanMoi()
 
@@ -123,8 +123,8 @@ Module ModChung
                 End If
 
                 Dim fL = verLocal.ListFile.Where(Function(p) p.Name = fS.Name).FirstOrDefault
-                Dim _VerL = ChuanVerSoSanh(fS.Ver)
-                Dim _VerS = If(fL Is Nothing, ChuanVerSoSanh("0.0.0.0"), ChuanVerSoSanh(fL.Ver))
+                Dim _VerS = ChuanVerSoSanh(fS.Ver)
+                Dim _VerL = If(fL Is Nothing, ChuanVerSoSanh("0.0.0.0"), ChuanVerSoSanh(fL.Ver))
                 If fL Is Nothing OrElse _VerS <> _VerL Then
                     ShowStatus("Download file " & fS.Name & " từ máy chủ ...")
                     If Not IO.Directory.Exists(folderSave) Then IO.Directory.CreateDirectory(folderSave)
@@ -237,10 +237,10 @@ Module ModChung
         f.lblTitle.Refresh() : f.lblStatus.Refresh() : f.lblStatus1.Refresh()
         f.Show() : f.Refresh()
     End Sub
-    Sub SaveLog(p1 As String)
+    Sub SaveLog(Content As String)
         Dim dirLog As String = My.Application.Info.DirectoryPath & "/Log/" & Now.ToString("ddMMyy")
         If Not IO.Directory.Exists(dirLog) Then IO.Directory.CreateDirectory(dirLog)
-        IO.File.AppendAllText(dirLog & "\" & Now.ToString("HH") & "_SRV_ERR.txt", p1)
+        IO.File.AppendAllText(dirLog & "\" & Now.ToString("HH") & "_SRV_ERR.txt", Content)
     End Sub
 
     Private _IsServer As Integer = -1
@@ -275,8 +275,8 @@ Module ModChung
     End Function
     Public Function JsonConvert(s As String) As clsVerInfor
         Dim Re As New clsVerInfor
-        Dim sIP As String() = CutRegex(s, "(?<ketqua>\[.+?\])")
-        For Each itemS As String In sIP(0).Split(New String() {"},{"}, StringSplitOptions.None)
+        Dim sKetQua As String() = CutRegex(s, "(?<ketqua>\[.+?\])")
+        For Each itemS As String In sKetQua(0).Split(New String() {"},{"}, StringSplitOptions.None)
             Dim sItem As String = itemS.Replace("[{", "").Replace("}]", "")
             Dim arrTg As String() = sItem.Split(New String() {""",""", """:"""}, StringSplitOptions.None)
             Dim item As New FileInfor("", "", "")
@@ -284,10 +284,10 @@ Module ModChung
 
             For Each a In item.GetType.GetFields
                 Dim _v = a.Name
-                Dim idex As Integer = Array.IndexOf(arrTg, _v)
-                If idex < 0 Then idex = Array.IndexOf(arrTg, """" & _v)
-                If idex >= 0 AndAlso idex < arrTg.Length - 1 Then
-                    Dim tgv As String = arrTg(idex + 1)
+                Dim index As Integer = Array.IndexOf(arrTg, _v)
+                If index < 0 Then index = Array.IndexOf(arrTg, """" & _v)
+                If index >= 0 AndAlso index < arrTg.Length - 1 Then
+                    Dim tgv As String = arrTg(index + 1)
                     If tgv(tgv.Length - 1) = """"c Then tgv = tgv.Substring(0, tgv.Length - 1)
                     a.SetValue(item, tgv.Replace("\\", "\"))
                 End If
@@ -295,11 +295,11 @@ Module ModChung
         Next
         Return Re
     End Function
-    Private Function CutRegex(ByVal InputString As String, ByVal patem As String) As String()
+    Private Function CutRegex(ByVal InputString As String, ByVal pattern As String) As String()
         Dim Re As New List(Of String)
         For Each m As System.Text.RegularExpressions.Match In _
                        System.Text.RegularExpressions.Regex.Matches(InputString, _
-                                                                    patem.Trim(), System.Text.RegularExpressions.RegexOptions.IgnoreCase)
+                                                                    pattern.Trim(), System.Text.RegularExpressions.RegexOptions.IgnoreCase)
             If m.Success Then Re.Add(m.Value)
         Next
         Return Re.ToArray
